@@ -1,0 +1,34 @@
+# Sourced by start.sh and the test command: makes this machine the program's Windows host.
+# Installs what is missing, builds the program and the stand-ins, serves stubs/updates at
+# http://updates.example/ and exports the environment the program reads on Windows.
+root=$(cd "$(dirname "${BASH_SOURCE[0]}")/.." && pwd)
+
+missing=
+for tool in mono:mono-complete Xvfb:xvfb xterm:xterm wget:wget xdotool:xdotool; do
+    command -v "${tool%%:*}" >/dev/null || missing="$missing ${tool#*:}"
+done
+[ -f /usr/include/X11/Xlib.h ] || missing="$missing libx11-dev"
+if [ -n "$missing" ]; then
+    apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $missing >/dev/null || return 1
+fi
+
+gcc -shared -fPIC -O2 -o "$root/stubs/win32/libuser32.so" "$root"/stubs/win32/*.c -lX11 -lpthread -ldl || return 1
+dotnet build "$root/src/MSMURS.vbproj" -nologo -v q || return 1
+
+# The update server and the built-in repository: stubs/updates, with each modpack's mods zipped.
+grep -q ' updates\.example$' /etc/hosts || echo '127.0.0.1 updates.example' >> /etc/hosts
+for pack in "$root"/stubs/updates/*/mods; do
+    (cd "${pack%/mods}" && rm -f mcsmodpack.zip && python3 -m zipfile -c mcsmodpack.zip mods)
+done
+if ! wget -q -O /dev/null http://updates.example/MSMU_RS_Var; then
+    (cd "$root/stubs/updates" && exec setsid python3 -m http.server 80 --bind 127.0.0.1 >/dev/null 2>&1 &)
+    for _ in $(seq 50); do wget -q -O /dev/null http://updates.example/MSMU_RS_Var && break; sleep 0.2; done
+fi
+
+# Windows' environment, under the names the program reads.
+export temp=${temp:-$root/.host/temp} appdata=${appdata:-$root/.host/appdata}
+mkdir -p "$temp" "$appdata/.minecraft/mods"
+export MONO_IOMAP=all LANG=C.UTF-8 TERM=xterm ComSpec=$root/stubs/cmd.exe PATH=$root/stubs:$PATH
+export LD_LIBRARY_PATH=$root/stubs/win32${LD_LIBRARY_PATH:+:$LD_LIBRARY_PATH}
+export LD_PRELOAD=$root/stubs/win32/libuser32.so
+export MSMU_RS=$root/src/bin/Debug/net48/MSMU_RS.exe
