@@ -45,6 +45,7 @@ Public Class Base
             System.Threading.Thread.Sleep(3000)
             Console.WriteLine(" ")
             Console.WriteLine("ダウンロードを開始します")
+            IO.Directory.CreateDirectory(temp + "\MSMU_CUI_UPDATE")
             My.Computer.Network.DownloadFile("http://updates.example/MSMU_RS_EXE/MSMU_RS.exe",
             temp + "\MSMU_CUI_UPDATE\MSMU_RS.exe", True, 30000)
             System.Threading.Thread.Sleep(3000)
@@ -119,7 +120,7 @@ Public Class Base
                     .RedirectStandardInput = False 'StandardInputストリームをStandardInputで受け入れるようにする
                     .CreateNoWindow = True 'ウィンドウを表示せず活動する
                     '引数では文字列の開始と終わりは必ず " で囲む
-                    .Arguments = " /min /c findstr /n /x " & """" & "\-r" & """" & " " & temp + "\MSMU_CUI\mshs1.txt"
+                    .Arguments = " /min /c findstr /n /x " & """" & "\-r" & """" & " " & """" & temp + "\MSMU_CUI\mshs1.txt" & """"
                 End With
 
                 PROCESS1.Start()
@@ -156,7 +157,7 @@ Public Class Base
                     .RedirectStandardInput = False 'StandardInputストリームをStandardInputで受け入れるようにする
                     .CreateNoWindow = True 'ウィンドウを表示せず活動する
                     '引数では文字列の開始と終わりは必ず " で囲む
-                    .Arguments = " /min /c findstr /n /x " & """" & "\-d" & """" & " " & temp + "\MSMU_CUI\mshs1.txt"
+                    .Arguments = " /min /c findstr /n /x " & """" & "\-d" & """" & " " & """" & temp + "\MSMU_CUI\mshs1.txt" & """"
                 End With
 
                 PROCESS2.Start()
@@ -537,14 +538,14 @@ DLMODP:
                 Case "y", "Y"
                     IO.Directory.Delete(temp + "\MSMU_CUI", True)
                     If IO.File.Exists(dir + "\mods\modpack_info.readme_MSMU") = True Then
-                        Process.Start("notepad.exe", dir + "\mods\modpack_info.readme_MSMU")
+                        Process.Start("notepad.exe", """" + dir + "\mods\modpack_info.readme_MSMU" + """")
                     End If
                     End
                     Exit Select
                 Case Else
                     IO.Directory.Delete(temp + "\MSMU_CUI", True)
                     If IO.File.Exists(dir + "\mods\modpack_info.readme_MSMU") = True Then
-                        Process.Start("notepad.exe", dir + "\mods\modpack_info.readme_MSMU")
+                        Process.Start("notepad.exe", """" + dir + "\mods\modpack_info.readme_MSMU" + """")
                     End If
                     End
                     Exit Select
