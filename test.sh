@@ -1,0 +1,6 @@
+#!/bin/bash
+# Builds the program, the stand-ins and the tests, and runs the tests under xvfb-run.
+. "$(dirname "$0")/stubs/host.sh" || exit 1
+command -v xvfb-run >/dev/null || exit 1
+unset DISPLAY WINDOWID
+exec xvfb-run -a -s "-screen 0 1600x1000x24" dotnet test "$root/tests/MSMURS.Tests.vbproj" "$@"
