@@ -28,7 +28,7 @@ Public Class ProgramTests
         Directory.Delete(Path.Combine(Session.Root, "stubs", "updates", name), True)
     End Sub
 
-    Private Shared Function X(command As String) As String
+    Friend Shared Function X(command As String) As String
         Dim info As New ProcessStartInfo("sh", "-c """ & command & """") With {
             .UseShellExecute = False, .RedirectStandardOutput = True}
         Using p = Process.Start(info)

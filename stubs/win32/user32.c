@@ -70,10 +70,11 @@ int GetWindowRect(intptr_t hwnd, RECT *rect)
         int x, y;
         if (top && XGetWindowAttributes(dpy, top, &a)
             && XTranslateCoordinates(dpy, top, a.root, 0, 0, &x, &y, &child)) {
-            rect->Left = x;
-            rect->Top = y;
-            rect->Right = x + a.width;
-            rect->Bottom = y + a.height;
+            /* Win32's window rectangle takes in the frame, as X's border. */
+            rect->Left = x - a.border_width;
+            rect->Top = y - a.border_width;
+            rect->Right = x + a.width + a.border_width;
+            rect->Bottom = y + a.height + a.border_width;
             ok = 1;
         }
     }
