@@ -20,8 +20,11 @@ grep -q ' updates\.example$' /etc/hosts || echo '127.0.0.1 updates.example' >> /
 for pack in "$root"/stubs/updates/*/mods; do
     (cd "${pack%/mods}" && rm -f mcsmodpack.zip && python3 -m zipfile -c mcsmodpack.zip mods)
 done
-if ! wget -q -O /dev/null http://updates.example/MSMU_RS_Var; then
-    (cd "$root/stubs/updates" && exec setsid python3 -m http.server 80 --bind 127.0.0.1 >/dev/null 2>&1 &)
+mkdir -p "$root/.host"
+if ! kill -0 "$(cat "$root/.host/server.pid" 2>/dev/null)" 2>/dev/null; then
+    pkill -f 'http.server 80 ' && sleep 0.5   # one from another checkout
+    setsid python3 -m http.server 80 --bind 127.0.0.1 --directory "$root/stubs/updates" >/dev/null 2>&1 &
+    echo $! > "$root/.host/server.pid"
     for _ in $(seq 50); do wget -q -O /dev/null http://updates.example/MSMU_RS_Var && break; sleep 0.2; done
 fi
 
