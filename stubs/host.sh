@@ -23,8 +23,8 @@ done
 mkdir -p "$root/.host"
 if ! kill -0 "$(cat "$root/.host/server.pid" 2>/dev/null)" 2>/dev/null; then
     pkill -f 'http.server 80 ' && sleep 0.5   # one from another checkout
-    setsid python3 -m http.server 80 --bind 127.0.0.1 --directory "$root/stubs/updates" >/dev/null 2>&1 &
-    echo $! > "$root/.host/server.pid"
+    (setsid sh -c 'echo $$ > "$0"; exec python3 -m http.server 80 --bind 127.0.0.1 --directory "$1"' \
+        "$root/.host/server.pid" "$root/stubs/updates" >/dev/null 2>&1 &)
     for _ in $(seq 50); do wget -q -O /dev/null http://updates.example/MSMU_RS_Var && break; sleep 0.2; done
 fi
 
