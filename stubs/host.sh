@@ -28,10 +28,11 @@ if ! kill -0 "$(cat "$root/.host/server.pid" 2>/dev/null)" 2>/dev/null; then
     for _ in $(seq 50); do wget -q -O /dev/null http://updates.example/MSMU_RS_Var && break; sleep 0.2; done
 fi
 
-# Windows' environment, under the names the program reads.
+# Windows' environment, under the names the program reads. The forms take no typing, and Mono's
+# X input method code is not safe with a UI thread each: MONO_WINFORMS_XIM_STYLE=disabled.
 export temp=${temp:-$root/.host/temp} appdata=${appdata:-$root/.host/appdata}
 mkdir -p "$temp" "$appdata/.minecraft/mods"
-export MONO_IOMAP=all LANG=C.UTF-8 TERM=xterm ComSpec=$root/stubs/cmd.exe PATH=$root/stubs:$PATH
+export MONO_IOMAP=all MONO_WINFORMS_XIM_STYLE=disabled LANG=C.UTF-8 TERM=xterm ComSpec=$root/stubs/cmd.exe PATH=$root/stubs:$PATH
 export LD_LIBRARY_PATH=$root/stubs/win32${LD_LIBRARY_PATH:+:$LD_LIBRARY_PATH}
 export LD_PRELOAD=$root/stubs/win32/libuser32.so
 export MSMU_RS=$root/src/bin/Debug/net48/MSMU_RS.exe
