@@ -38,6 +38,8 @@ Public Class UpdateTests
                 program.WaitFor("更新を開始します")
                 program.WaitForExit()
                 Dim window = ProgramTests.WaitForWindow("MSMU_RS   1.0.1.0")
+                Threading.Thread.Sleep(5000)
+                Assert.Equal(window, ProgramTests.WaitForWindow("MSMU_RS   1.0.1.0"))
                 Process.Start("xdotool", "windowkill " & window).WaitForExit()
             Finally
                 ServeCurrent()
