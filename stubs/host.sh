@@ -4,7 +4,7 @@
 root=$(cd "$(dirname "${BASH_SOURCE[0]}")/.." && pwd)
 
 missing=
-for tool in mono:mono-complete Xvfb:xvfb xterm:xterm wget:wget xdotool:xdotool xwininfo:x11-utils; do
+for tool in mono:mono-complete Xvfb:xvfb xterm:xterm wget:wget xdotool:xdotool xwininfo:x11-utils xauth:xauth; do
     command -v "${tool%%:*}" >/dev/null || missing="$missing ${tool#*:}"
 done
 [ -f /usr/include/X11/Xlib.h ] || missing="$missing libx11-dev"
