@@ -147,8 +147,8 @@ Public Class FConsole
                 ' SetWindowPos places the form directly below hWndInsertAfter. NOMOVE and NOSIZE
                 ' keep the bounds just set, and NOACTIVATE keeps focus where it is.
                 If frontHwnd = IntPtr.Zero Then
-                    ' 콘솔보다 앞에 창이 없으면, 콘솔 바로 뒤에 삽입
-                    SetWindowPos(Me.Handle, cHwnd, 0, 0, 0, 0,
+                    ' 콘솔보다 앞에 창이 없으면, 맨 앞(HWND_TOP = 0)에 삽입 → 콘솔 바로 앞
+                    SetWindowPos(Me.Handle, IntPtr.Zero, 0, 0, 0, 0,
                              SWP_NOMOVE Or SWP_NOSIZE Or SWP_NOACTIVATE)
                 Else
                     ' 바로 뒤에 삽입 → 콘솔보다 앞이지만, front창보다 뒤

@@ -93,8 +93,8 @@ Public NotInheritable Class SplashScreen1
             ' 2) 콘솔 바로 앞에 있는 창 찾기
             Dim frontHwnd = GetWindowInFrontOf(consoleHwnd)
             If frontHwnd = IntPtr.Zero Then
-                ' 콘솔보다 앞에 창이 없으면, 콘솔 바로 뒤에 직접 삽입
-                SetWindowPos(Me.Handle, consoleHwnd, 0, 0, 0, 0,
+                ' 콘솔보다 앞에 창이 없으면, 맨 앞(HWND_TOP = 0)에 삽입 → 콘솔 바로 앞
+                SetWindowPos(Me.Handle, IntPtr.Zero, 0, 0, 0, 0,
                              SWP_NOMOVE Or SWP_NOSIZE Or SWP_NOACTIVATE)
             Else
                 ' 콘솔 앞 창이 있으면, 그 창 바로 뒤(=콘솔 바로 앞)에 삽입

@@ -63,6 +63,9 @@ Public Class WindowTests
             AssertPlaced()
             ProgramTests.X("xdotool windowmove " & consoleId & " 400 260")
             AssertPlaced()
+            ' The console on top, as after a click: no window in front of it.
+            ProgramTests.X("xdotool windowraise " & consoleId)
+            AssertPlaced()
             Assert.DoesNotContain("X11 Error", program.Text)
         End Using
     End Sub

@@ -107,7 +107,8 @@ int IsWindowVisible(intptr_t hwnd)
     return visible;
 }
 
-/* Win32's meaning: hwnd goes directly below hWndInsertAfter. Moving and sizing are the form's own. */
+/* Win32's meaning: hwnd goes directly below hWndInsertAfter, or on top of the stack when that is
+ * HWND_TOP (0). Moving and sizing are the form's own. */
 int SetWindowPos(intptr_t hwnd, intptr_t after, int x, int y, int cx, int cy, unsigned int flags)
 {
     int ok = 0;
@@ -118,8 +119,10 @@ int SetWindowPos(intptr_t hwnd, intptr_t after, int x, int y, int cx, int cy, un
             c.sibling = sibling;
             c.stack_mode = Below;
             XConfigureWindow(dpy, top, CWSibling | CWStackMode, &c);
+        } else if (top && !after) {
+            XRaiseWindow(dpy, top);
         }
-        ok = top && sibling;
+        ok = top && (sibling || !after);
     }
     end();
     return ok;
