@@ -75,10 +75,10 @@ Public Class WindowTests
         Dim watcher = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "watch", "MSMU_RS.exe")
         Using program As New Session(program:=watcher, windowId:=consoleId)
             Dim r = ConsoleRect()
-            program.WaitFor(String.Format("{{X={0},Y={1},Width={2},Height={3}}}", r(0), r(1), r(2), r(3)))
+            program.WaitFor(String.Format("{{X={0},Y={1},Width={2},Height={3}}}", r(0), r(1), r(2) - r(0), r(3) - r(1)))
             ProgramTests.X("xdotool windowmove " & consoleId & " 400 260")
             r = ConsoleRect()
-            program.WaitFor(String.Format("{{X={0},Y={1},Width={2},Height={3}}}", r(0), r(1), r(2), r(3)))
+            program.WaitFor(String.Format("{{X={0},Y={1},Width={2},Height={3}}}", r(0), r(1), r(2) - r(0), r(3) - r(1)))
             program.Send("x")
             program.WaitForExit()
         End Using
