@@ -37,6 +37,9 @@ Public Module Start
     End Sub
 
     Public SubConsoleForm As FConsole = Nothing
+    ' Held for the life of the program: the console window uses the icon's handle, which a collected
+    ' Icon would destroy.
+    Private ConsoleIcon As Icon
 
     Public Sub Main()
         'Splash
@@ -49,7 +52,8 @@ Public Module Start
 
         ' 콘솔 창 타이틀 설정 및 아이콘 설정
         Console.Title = "MSMU_RS   " & Mvar
-        SetConsoleWindowIcon(My.Resources.dceca4689865405c97a77e53530d1756_xxo)
+        ConsoleIcon = My.Resources.dceca4689865405c97a77e53530d1756_xxo
+        SetConsoleWindowIcon(ConsoleIcon)
         Console.CursorVisible = False
 
         Thread.Sleep(300)  ' 콘솔이 먼저 뜨도록 약간 딜레이
