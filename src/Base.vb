@@ -503,6 +503,8 @@ DLMODP:
         IO.Compression.ZipFile.ExtractToDirectory(temp + "\MSMU_CUI\mcsmodpack.zip", temp + "\MSMU_CUI\extzip") '解凍
         Console.WriteLine("modパックを展開しました")
         Try
+            ' A pack without a mods folder goes to the Catch before any old mod is deleted.
+            If Not IO.Directory.Exists(temp + "\MSMU_CUI\extzip\mods") Then Throw New IO.DirectoryNotFoundException(temp + "\MSMU_CUI\extzip\mods")
             For Each File In IO.Directory.GetFiles(dir + "\mods")
                 IO.File.Delete(File)
             Next
