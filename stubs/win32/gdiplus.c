@@ -5,6 +5,9 @@
  * Built into libuser32.so, which LD_PRELOAD loads first, this file takes each Pango call that
  * libgdiplus makes and runs it under one lock. Every one of them takes at most six integer or
  * pointer arguments and returns an integer, a pointer or nothing, so one x86-64 forwarder fits all.
+ * libgdiplus also publishes its installed font collection before that collection has its font map,
+ * and a font made on the other thread meanwhile gets none; its own calls to
+ * GdipNewInstalledFontCollection come here too and run under the same lock.
  */
 #define _GNU_SOURCE
 #include <dlfcn.h>
@@ -25,6 +28,7 @@ static pthread_mutex_t pango_lock = PTHREAD_RECURSIVE_MUTEX_INITIALIZER_NP;
         return result;                                                                    \
     }
 
+SERIALIZED(GdipNewInstalledFontCollection)
 SERIALIZED(pango_attr_fallback_new)
 SERIALIZED(pango_attr_list_insert)
 SERIALIZED(pango_attr_list_new)
