@@ -52,7 +52,7 @@ Public Module Start
 
         ' 콘솔 창 타이틀 설정 및 아이콘 설정
         Console.Title = "MSMU_RS   " & Mvar
-        ConsoleIcon = My.Resources.dceca4689865405c97a77e53530d1756_xxo
+        ConsoleIcon = My.Resources.MSMU_Icon
         SetConsoleWindowIcon(ConsoleIcon)
         Console.CursorVisible = False
 

@@ -57,9 +57,9 @@ Namespace My.Resources
         '''<summary>
         '''  Looks up a localized resource of type System.Drawing.Icon.
         '''</summary>
-        Friend ReadOnly Property dceca4689865405c97a77e53530d1756_xxo() As System.Drawing.Icon
+        Friend ReadOnly Property MSMU_Icon() As System.Drawing.Icon
             Get
-                Dim obj As Object = ResourceManager.GetObject("dceca4689865405c97a77e53530d1756_xxo", resourceCulture)
+                Dim obj As Object = ResourceManager.GetObject("MSMU_Icon", resourceCulture)
                 Return CType(obj, System.Drawing.Icon)
             End Get
         End Property
