@@ -29,10 +29,8 @@ Public Module Start
     Private Sub SetConsoleWindowIcon(icon As Icon)
         Dim h As IntPtr = GetConsoleWindow()
         If h <> IntPtr.Zero Then
-            ' wParam 0 is ICON_SMALL and 1 is ICON_BIG, so both the title bar and the large icon
-            ' are replaced.
-            SendMessage(h, WM_SETICON, IntPtr.Zero, icon.Handle)
-            SendMessage(h, WM_SETICON, CType(1, IntPtr), icon.Handle)
+            SendMessage(h, WM_SETICON, New IntPtr(ICON_SMALL), icon.Handle)
+            SendMessage(h, WM_SETICON, New IntPtr(ICON_BIG), icon.Handle)
         End If
     End Sub
 
