@@ -238,15 +238,15 @@ GRNL:
                                                    Start.SubConsoleForm.AppendColoredLine("  - modパックの更新", Color.White)
                                                End Sub))
 
-        Dim byte1 = My.Resources.repository1
-        Dim REPO1 As New System.IO.StreamWriter(temp + "\MSMU_CUI\repository1", False, System.Text.Encoding.GetEncoding("shift_jis"))
-        REPO1.WriteLine(byte1)
-        REPO1.Close()
+        Dim repository1Url = My.Resources.repository1
+        Dim repository1UrlWriter As New System.IO.StreamWriter(temp + "\MSMU_CUI\repository1", False, System.Text.Encoding.GetEncoding("shift_jis"))
+        repository1UrlWriter.WriteLine(repository1Url)
+        repository1UrlWriter.Close()
 
-        Dim byte2 = My.Resources.repository01
-        Dim REPO2 As New System.IO.StreamWriter(temp + "\MSMU_CUI\repository01", False, System.Text.Encoding.GetEncoding("shift_jis"))
-        REPO2.WriteLine(byte2)
-        REPO2.Close()
+        Dim repository1Name = My.Resources.repository01
+        Dim repository1NameWriter As New System.IO.StreamWriter(temp + "\MSMU_CUI\repository01", False, System.Text.Encoding.GetEncoding("shift_jis"))
+        repository1NameWriter.WriteLine(repository1Name)
+        repository1NameWriter.Close()
 
         Dim REPOdat1 = IO.File.ReadAllText(temp + "\MSMU_CUI\repository1", System.Text.Encoding.GetEncoding("Shift_JIS"))
         Dim REPOdat2 = IO.File.ReadAllText(temp + "\MSMU_CUI\repository01", System.Text.Encoding.GetEncoding("Shift_JIS"))
@@ -438,12 +438,12 @@ DLMODP:
         Console.WriteLine(" ")
 
         Dim repod = REPO.Trim() + "mcsmodpack.zip"
-        Dim Process4 As New System.Diagnostics.ProcessStartInfo()
-        Process4.FileName = temp + "\MSMU_CUI\wget\wget.exe"
-        Process4.Arguments = "-q --show-progress """ + repod.Replace("""", "%22") + """ -P """ + temp + "\MSMU_CUI"""
-        Process4.CreateNoWindow = False
-        Process4.UseShellExecute = False
-        System.Diagnostics.Process.Start(Process4).WaitForExit()
+        Dim wgetStartInfo As New System.Diagnostics.ProcessStartInfo()
+        wgetStartInfo.FileName = temp + "\MSMU_CUI\wget\wget.exe"
+        wgetStartInfo.Arguments = "-q --show-progress """ + repod.Replace("""", "%22") + """ -P """ + temp + "\MSMU_CUI"""
+        wgetStartInfo.CreateNoWindow = False
+        wgetStartInfo.UseShellExecute = False
+        System.Diagnostics.Process.Start(wgetStartInfo).WaitForExit()
 
         Console.WriteLine(" ")
         Console.WriteLine(" ")
