@@ -8,6 +8,8 @@ for tool in mono:mono-complete Xvfb:xvfb xterm:xterm wget:wget xdotool:xdotool x
     command -v "${tool%%:*}" >/dev/null || missing="$missing ${tool#*:}"
 done
 [ -f /usr/include/X11/Xlib.h ] || missing="$missing libx11-dev"
+# The panel writes Japanese in "MS Gothic"; IPAGothic stands in for it.
+fc-list :lang=ja | grep -q . || missing="$missing fonts-ipafont-gothic"
 if [ -n "$missing" ]; then
     apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $missing >/dev/null || return 1
 fi
