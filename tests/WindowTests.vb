@@ -93,7 +93,9 @@ Public Class WindowTests
                              End Sub)
         ui.SetApartmentState(ApartmentState.STA)
         ui.Start()
-        While panel Is Nothing OrElse Not panel.IsHandleCreated
+        ' Mono gives the form its handle some milliseconds before it records the form's thread;
+        ' until then InvokeRequired is False and a write here would run on this thread.
+        While panel Is Nothing OrElse Not panel.IsHandleCreated OrElse Not panel.InvokeRequired
             Thread.Sleep(10)
         End While
         panel.AppendColoredLine("stale", Color.Red)
