@@ -83,9 +83,10 @@ Public Class ProgramTests
             program.WaitForExit()
             Assert.False(Directory.Exists(Path.Combine(program.Temp, "MSMU_CUI")))
             Dim window = WaitForWindow("modpack_info.readme_MSMU - notepad")
-            Dim shown = X("ps -o args= -p $(xdotool getwindowpid " & window & ")")
+            ' xterm names its window before it sets the window's pid, so its process is found by its arguments.
+            Dim shown = X("ps -o args= -C xterm").Split(ChrW(10))
             X("xdotool windowkill " & window)
-            Assert.EndsWith("-e cat " & Path.Combine(program.Mods, "modpack_info.readme_MSMU"), shown)
+            Assert.Contains(shown, Function(args) args.EndsWith("-e cat " & Path.Combine(program.Mods, "modpack_info.readme_MSMU")))
         End Using
     End Sub
 
