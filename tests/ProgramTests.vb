@@ -38,10 +38,10 @@ Public Class ProgramTests
         End Using
     End Function
 
-    ''' <summary>Waits for a top-level window whose name holds title; returns its id.</summary>
+    ''' <summary>Waits for a shown top-level window whose name holds title; returns its id.</summary>
     Friend Shared Function WaitForWindow(title As String) As String
         For i = 1 To 100
-            Dim id = X("xdotool search --name '" & title & "' | head -n 1")
+            Dim id = X("xdotool search --onlyvisible --name '" & title & "' | head -n 1")
             If id <> "" Then Return id
             Threading.Thread.Sleep(200)
         Next
