@@ -196,6 +196,7 @@ Public Class ProgramTests
             Unserve(pack)
         End Try
     End Sub
+
     <Fact>
     Public Sub ArgumentsInstallWithoutAPromptAndExpandTheFolder()
         Using program As New Session("-r http://updates.example/modpack/ -d %appdata%/.minecraft")
